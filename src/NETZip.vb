@@ -64,7 +64,7 @@ Public Class NETZip
                 ' reopens the file.
                 zf.Close()
             End Try
-            FastZipObj.ExtractZip(DestFolder & ZipFileName, DestFolder, FastZip.Overwrite.Always, ClsFastZIP, "", "")
+            FastZipObj.ExtractZip(DestFolder & ZipFileName, DestFolder, FastZip.Overwrite.Always, ClsFastZIP, "", "", False)
             Return True
         Catch ex As Exception
             Return False
