@@ -32,8 +32,8 @@ Public Class NETZip
             Dim EventZipObj As New FastZipEvents
             Dim ClsFastZIP As FastZip.ConfirmOverwriteDelegate = Nothing
             ' Paths below are built by concatenation, so the folder must end in a separator.
-            If Not DestFolder.EndsWith("\") Then
-                DestFolder = DestFolder & "\"
+            If Not DestFolder.EndsWith(Path.DirectorySeparatorChar) Then
+                DestFolder = DestFolder & Path.DirectorySeparatorChar
             End If
             If Not Directory.Exists(DestFolder) Then
                 Directory.CreateDirectory(DestFolder)
