@@ -29,7 +29,6 @@ Public Class NETZip
         Try
             Dim SourceFileStream As FileStream = Nothing
             Dim FastZipObj As New FastZip
-            Dim EventZipObj As New FastZipEvents
             Dim ClsFastZIP As FastZip.ConfirmOverwriteDelegate = Nothing
             ' Paths below are built by concatenation, so the folder must end in a separator.
             If Not DestFolder.EndsWith(Path.DirectorySeparatorChar) Then
