@@ -29,7 +29,6 @@ Public Class NETZip
         Try
             Dim SourceFileStream As FileStream = Nothing
             Dim FastZipObj As New FastZip
-            Dim ClsFastZIP As FastZip.ConfirmOverwriteDelegate = Nothing
             ' Paths below are built by concatenation, so the folder must end in a separator.
             If Not DestFolder.EndsWith(Path.DirectorySeparatorChar) Then
                 DestFolder = DestFolder & Path.DirectorySeparatorChar
@@ -63,7 +62,7 @@ Public Class NETZip
                 ' reopens the file.
                 zf.Close()
             End Try
-            FastZipObj.ExtractZip(DestFolder & ZipFileName, DestFolder, FastZip.Overwrite.Always, ClsFastZIP, "", "", False)
+            FastZipObj.ExtractZip(DestFolder & ZipFileName, DestFolder, FastZip.Overwrite.Always, Nothing, "", "", False)
             Return True
         Catch ex As Exception
             Return False
