@@ -44,8 +44,7 @@ Public Class NETZip
                 File.Delete(DestFolder & ZipFileName)
             End If
             SourceFileStream = File.Create(DestFolder & ZipFileName)
-            Dim bytes As Long = FileContent.Length
-            SourceFileStream.Write(FileContent, 0, bytes)
+            SourceFileStream.Write(FileContent, 0, FileContent.Length)
             SourceFileStream.Flush()
             SourceFileStream.Close()
             Dim zf As New ZipFile(DestFolder & ZipFileName)
